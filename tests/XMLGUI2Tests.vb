@@ -1,0 +1,59 @@
+Public Class XMLGUI2Tests
+    ' XMLGUI2 reads plugins from the folder under Application.StartupPath, which under
+    ' dotnet test is the test host's folder, so the tests write their plugins there.
+    Private Shared ReadOnly PluginFolder As String = Application.StartupPath & "\plugins"
+
+    ' Does the host's part: a map holding one tag of the class, and the control made for it.
+    Private Shared Function MakeGUI(ByVal tagClass As String) As XMLLib.XMLGUI2
+        Dim map As New HaloMap.Map
+        map.indexItem.Add(New HaloMap.IndexItem With {.tagClass = tagClass})
+        Return New XMLLib.XMLGUI2(map, 0)
+    End Function
+
+    Private Shared Function MakeWeapGUI() As XMLLib.XMLGUI2
+        IO.Directory.CreateDirectory(PluginFolder)
+        IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "/weap.xml", PluginFolder & "\weap.xml", True)
+        Return MakeGUI("weap")
+    End Function
+
+    ' A value's label shows its display name; its input is named by it without spaces.
+    Private Shared Sub AssertInput(ByVal group As Control, ByVal displayName As String, ByVal dataType As Object, ByVal offset As Integer)
+        Assert.Contains(group.Controls.OfType(Of Label)(), Function(l) l.Text = displayName)
+        Dim input As Object = group.Controls(displayName.Replace(" ", ""))
+        Assert.Equal(dataType, input.DataType)
+        Assert.Equal(offset, input.Offset)
+    End Sub
+
+    ' Under Mono a ToolTip hooks the MouseEnter event of each control that it gives a tip.
+    Private Shared Function ToolTipOf(ByVal c As Control) As String
+        Dim events As ComponentModel.EventHandlerList = GetType(ComponentModel.Component).GetProperty("Events", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c)
+        Dim key = GetType(Control).GetField("MouseEnterEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Return CType(events(key).GetInvocationList().Single().Target, ToolTip).GetToolTip(c)
+    End Function
+
+    <Fact>
+    Public Sub TagWithPluginShowsMainAndTheStructOfItsReflexive()
+        Dim gui = MakeWeapGUI()
+
+        Assert.True(gui.TagHandled)
+        Dim main = Assert.IsType(Of GroupBox)(Assert.Single(gui.Controls))
+        Assert.Equal("Main", main.Text)
+        AssertInput(main, "Zoom Level", XMLLib.XMLPluginTextBox.PluginDataType.tFloat, &H4)
+        Assert.Equal("Magnification of the scope", ToolTipOf(main.Controls("ZoomLevel")))
+        AssertInput(main, "Rounds Per Clip", XMLLib.XMLPluginTextBox.PluginDataType.tShort, &H8)
+        AssertInput(main, "Magazines", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &HC)
+        AssertInput(main, "Projectile", XMLLib.XMLPluginTextBox.PluginDataType.tDword, &H18)
+        Dim magazines = main.Controls.OfType(Of GroupBox)().Single()
+        Assert.Equal("Magazines", magazines.Text)
+        AssertInput(magazines, "Magazine Label", XMLLib.XMLPluginTextBox.PluginDataType.tString32, &H0)
+    End Sub
+
+    <Fact>
+    Public Sub TagWithoutPluginHoldsNothing()
+        Dim gui = MakeGUI("nopl")
+
+        Assert.False(gui.TagHandled)
+        Assert.Equal("nopl", gui.TagType)
+        Assert.Empty(gui.Controls)
+    End Sub
+End Class
