@@ -5,7 +5,7 @@ Module Example
         map.indexItem.Add(New HaloMap.IndexItem With {.tagClass = If(args.Length > 0, args(0), "weap")})
 
         Dim gui As New XMLLib.XMLGUI2(map, 0)
-        gui.AutoSize = True
+        gui.Size = gui.PreferredSize
         Dim window As New Form
         window.Text = gui.TagType & If(gui.TagHandled, "", " (no plugin)")
         window.AutoSize = True
