@@ -99,7 +99,7 @@ Partial Public Class XMLGUI2
                         boolFound = False
                         'Check if this node has been done before
                         For Each strNodeName In processedItems
-                            If strNodeName = xmlN.ChildNodes.Item(0).InnerText.Replace(" ", "") & "_reflexive" Then boolFound = True
+                            If strNodeName = tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "") & "_reflexive" Then boolFound = True
                         Next
                         If Not boolFound Then
                             'no node for this. add one
@@ -142,6 +142,7 @@ Partial Public Class XMLGUI2
                                         GroupBox = ProcessStruct(tStructNode, tStructNode.ChildNodes.Item(0).InnerXml)
                                         GroupBox.Location = New System.Drawing.Point(X, NameOffset)
                                         nGroup.Controls.Add(GroupBox)
+                                        NameOffset += GroupBox.Height
                                     End If
 
                                 End If
@@ -205,7 +206,8 @@ Partial Public Class XMLGUI2
             End If
         Next
 
-        nGroup.Size = New System.Drawing.Size(nGroup.Width, nGroup.Height)
+        ' The group is as tall as its rows, with room for its bottom edge.
+        nGroup.Size = New System.Drawing.Size(nGroup.Width, NameOffset + 8)
         ' The struct is recorded only after all of its fields are built, so the "_struct" check at
         ' the reflexive step sees a struct only once it has been fully processed.
         processedItems.Add(xmlN.ChildNodes.Item(0).InnerXml & "_struct")

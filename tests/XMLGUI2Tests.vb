@@ -46,6 +46,11 @@ Public Class XMLGUI2Tests
         Dim magazines = main.Controls.OfType(Of GroupBox)().Single()
         Assert.Equal("Magazines", magazines.Text)
         AssertInput(magazines, "Magazine Label", XMLLib.XMLPluginTextBox.PluginDataType.tString32, &H0)
+        AssertInput(magazines, "Magazine Items", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &H20)
+        AssertInput(magazines.Controls.OfType(Of GroupBox)().Single(), "Equipment", XMLLib.XMLPluginTextBox.PluginDataType.tWord, &H2)
+        ' The row after the reflexive shows below its struct's group, and inside Main.
+        Dim projectile = main.Controls("Projectile")
+        Assert.InRange(projectile.Top, magazines.Bottom, main.Height - projectile.Height)
     End Sub
 
     <Fact>
