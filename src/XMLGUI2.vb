@@ -34,7 +34,8 @@ Partial Public Class XMLGUI2
     End Sub
 
     Public Sub Unload()
-
+        Me.Controls.Clear()
+        processedItems.Clear()
     End Sub
 
     Public ReadOnly Property TagHandled()
@@ -67,6 +68,7 @@ Partial Public Class XMLGUI2
             End If
         Next
 
+        Return True
     End Function
 
     Private Function ProcessStruct(ByVal xmlN As System.Xml.XmlNode, ByVal strName As String) As System.Windows.Forms.GroupBox

@@ -54,6 +54,17 @@ Public Class XMLGUI2Tests
     End Sub
 
     <Fact>
+    Public Sub UnloadEmptiesTheControlAndLoadPluginBuildsItAgain()
+        Dim gui = MakeWeapGUI()
+        Dim mainRows = gui.Controls("Main").Controls.Count
+
+        gui.Unload()
+        Assert.Empty(gui.Controls)
+        Assert.True(gui.LoadPlugin())
+        Assert.Equal(mainRows, gui.Controls("Main").Controls.Count)
+    End Sub
+
+    <Fact>
     Public Sub TagWithoutPluginHoldsNothing()
         Dim gui = MakeGUI("nopl")
 
