@@ -10,10 +10,14 @@ Public Class XMLGUI2Tests
         Return New XMLLib.XMLGUI2(map, 0)
     End Function
 
-    Private Shared Function MakeWeapGUI() As XMLLib.XMLGUI2
+    Private Shared Function MakeGUI(ByVal tagClass As String, ByVal plugin As String) As XMLLib.XMLGUI2
         IO.Directory.CreateDirectory(PluginFolder)
-        IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "/weap.xml", PluginFolder & "\weap.xml", True)
-        Return MakeGUI("weap")
+        IO.File.WriteAllText(PluginFolder & "\" & tagClass & ".xml", plugin)
+        Return MakeGUI(tagClass)
+    End Function
+
+    Private Shared Function MakeWeapGUI() As XMLLib.XMLGUI2
+        Return MakeGUI("weap", IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "/weap.xml"))
     End Function
 
     ' A value's label shows its display name; its input is named by it without spaces.
@@ -62,6 +66,25 @@ Public Class XMLGUI2Tests
         Assert.Empty(gui.Controls)
         Assert.True(gui.LoadPlugin())
         Assert.Equal(mainRows, gui.Controls("Main").Controls.Count)
+    End Sub
+
+    <Fact>
+    Public Sub OnlyMainAndTheStructsOfItsReflexivesAreBuilt()
+        Dim gui = MakeGUI("rule", "<plugin>" &
+            "<struct><name>Other</name><size>4</size><value><type>float</type><offset>0</offset><name>Lost</name></value></struct>" &
+            "<struct><name>Main</name><size>8</size><value><type>bitmask32</type><offset>0</offset><name>Flags</name></value>" &
+            "<value><type>reflexive</type><offset>4</offset><name>Missing</name></value></struct></plugin>")
+
+        ' A bitmask32 builds nothing, and a reflexive that names no struct builds only its row.
+        Dim main = Assert.IsType(Of GroupBox)(Assert.Single(gui.Controls))
+        Assert.Equal(2, main.Controls.Count)
+        AssertInput(main, "Missing", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &H4)
+    End Sub
+
+    <Fact>
+    Public Sub APluginThatCannotBeReadThrows()
+        Assert.Throws(Of Xml.XmlException)(Function() MakeGUI("bad1", "<plugin><struct>"))
+        Assert.Throws(Of InvalidCastException)(Function() MakeGUI("bad2", "<plugin><struct><name>Main</name><size>big</size></struct></plugin>"))
     End Sub
 
     <Fact>
