@@ -12,15 +12,16 @@ Partial Public Class XMLGUI2
 
     Private _tagType As String
     ''' <summary>
-    ''' Holds keys of the form "&lt;name&gt;_reflexive", "&lt;name&gt;_text" and
-    ''' "&lt;name&gt;_struct". It lives for the whole control and across recursion, so each item is
-    ''' built at most once.
+    ''' Holds keys of the form "&lt;struct&gt;/&lt;name&gt;_reflexive", "&lt;struct&gt;/&lt;name&gt;_text"
+    ''' and "&lt;name&gt;_struct". It lives for the whole control and across recursion, so each item
+    ''' is built at most once.
     ''' </summary>
     Private processedItems As New Collection
     Private gy As Integer = CInt("0")
 
     Public Sub New(ByRef map As HaloMap.Map, ByVal indexID As Integer)
         MyBase.New()
+        InitializeComponent()
         _tagType = map.indexItem(indexID).tagClass
 
 
@@ -101,7 +102,7 @@ Partial Public Class XMLGUI2
                         boolFound = False
                         'Check if this node has been done before
                         For Each strNodeName In processedItems
-                            If strNodeName = tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "") & "_reflexive" Then boolFound = True
+                            If strNodeName = strName & "/" & tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "") & "_reflexive" Then boolFound = True
                         Next
                         If Not boolFound Then
                             'no node for this. add one
@@ -122,7 +123,7 @@ Partial Public Class XMLGUI2
                             xText.Location = New System.Drawing.Point(8, NameOffset)
                             xText.Size = New System.Drawing.Size(120, 20)
                             nGroup.Controls.Add(xText)
-                            processedItems.Add(xComboBox.Name & "_reflexive")
+                            processedItems.Add(strName & "/" & xComboBox.Name & "_reflexive")
 
                             ' Rows are 20 pixels apart and the first row starts at 20, which
                             ' leaves room for the group's caption.
@@ -155,10 +156,9 @@ Partial Public Class XMLGUI2
                         'check if the node has been done before
                         boolFound = False
                         For Each strNodeName In processedItems
-                            ' Keys are shared across the whole control, so a field name already
-                            ' shown in any struct is skipped here, even if it belongs to a
-                            ' different struct.
-                            If strNodeName = tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "") & "_text" Then boolFound = True
+                            ' Keys hold the struct's name, so a field name already shown in
+                            ' another struct is still shown in this one.
+                            If strNodeName = strName & "/" & tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "") & "_text" Then boolFound = True
                         Next
 
                         If Not boolFound Then
@@ -183,7 +183,7 @@ Partial Public Class XMLGUI2
 
                             If tXMLNode.ChildNodes.Count > 3 Then
                                 'tooltip time
-                                Dim ToolTip As New System.Windows.Forms.ToolTip
+                                Dim ToolTip As New System.Windows.Forms.ToolTip(components)
                                 ToolTip.SetToolTip(nTextBox, tXMLNode.ChildNodes.Item(3).InnerText)
                             End If
 
@@ -201,7 +201,7 @@ Partial Public Class XMLGUI2
                             nGroup.Controls.Add(xLabel)
 
                             'add to list of processed items
-                            processedItems.Add(nTextBox.Name & "_text")
+                            processedItems.Add(strName & "/" & nTextBox.Name & "_text")
                             NameOffset += 20
                         End If
                 End Select

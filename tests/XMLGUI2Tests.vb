@@ -51,7 +51,10 @@ Public Class XMLGUI2Tests
         Assert.Equal("Magazines", magazines.Text)
         AssertInput(magazines, "Magazine Label", XMLLib.XMLPluginTextBox.PluginDataType.tString32, &H0)
         AssertInput(magazines, "Magazine Items", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &H20)
-        AssertInput(magazines.Controls.OfType(Of GroupBox)().Single(), "Equipment", XMLLib.XMLPluginTextBox.PluginDataType.tWord, &H2)
+        Dim magazineItems = magazines.Controls.OfType(Of GroupBox)().Single()
+        AssertInput(magazineItems, "Equipment", XMLLib.XMLPluginTextBox.PluginDataType.tWord, &H2)
+        ' A display name that Main also has is shown in this struct too.
+        AssertInput(magazineItems, "Rounds Per Clip", XMLLib.XMLPluginTextBox.PluginDataType.tShort, &H0)
         ' The row after the reflexive shows below its struct's group, and inside Main.
         Dim projectile = main.Controls("Projectile")
         Assert.InRange(projectile.Top, magazines.Bottom, main.Height - projectile.Height)
@@ -72,13 +75,17 @@ Public Class XMLGUI2Tests
     Public Sub OnlyMainAndTheStructsOfItsReflexivesAreBuilt()
         Dim gui = MakeGUI("rule", "<plugin>" &
             "<struct><name>Other</name><size>4</size><value><type>float</type><offset>0</offset><name>Lost</name></value></struct>" &
-            "<struct><name>Main</name><size>8</size><value><type>bitmask32</type><offset>0</offset><name>Flags</name></value>" &
-            "<value><type>reflexive</type><offset>4</offset><name>Missing</name></value></struct></plugin>")
+            "<struct><name>Main</name><size>20</size><value><type>bitmask32</type><offset>0</offset><name>Flags</name></value>" &
+            "<value><type>reflexive</type><offset>4</offset><name>Missing</name></value>" &
+            "<value><type>reflexive</type><offset>8</offset><name>Inner</name></value></struct>" &
+            "<struct><name>Inner</name><size>12</size><value><type>reflexive</type><offset>0</offset><name>Missing</name></value></struct></plugin>")
 
-        ' A bitmask32 builds nothing, and a reflexive that names no struct builds only its row.
+        ' A bitmask32 builds nothing, and a reflexive that names no struct builds only its row, in
+        ' each struct that has it.
         Dim main = Assert.IsType(Of GroupBox)(Assert.Single(gui.Controls))
-        Assert.Equal(2, main.Controls.Count)
+        Assert.Equal(5, main.Controls.Count)
         AssertInput(main, "Missing", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &H4)
+        AssertInput(main.Controls.OfType(Of GroupBox)().Single(), "Missing", XMLLib.XMLPluginComboBox.PluginDataType.reflexive, &H0)
     End Sub
 
     <Fact>
