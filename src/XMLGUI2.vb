@@ -17,7 +17,7 @@ Partial Public Class XMLGUI2
     ''' is built at most once.
     ''' </summary>
     Private processedItems As New Collection
-    Private gy As Integer = CInt("0")
+    Private gy As Integer = 0
 
     Public Sub New(ByRef map As HaloMap.Map, ByVal indexID As Integer)
         MyBase.New()
@@ -73,7 +73,7 @@ Partial Public Class XMLGUI2
     End Function
 
     Private Function ProcessStruct(ByVal xmlN As System.Xml.XmlNode, ByVal strName As String) As System.Windows.Forms.GroupBox
-        Dim strNodeName, strRefNodeName, strStructNodeName As String
+        Dim strNodeName, strStructNodeName As String
         Dim tXMLNode, tStructNode As System.Xml.XmlNode
         Dim NameOffset As Integer = 20
         Dim X As Integer = 8
@@ -112,7 +112,7 @@ Partial Public Class XMLGUI2
                             xComboBox.DataType = XMLPluginComboBox.PluginDataType.reflexive
                             ' Offsets are written in hex in the plugin and stored here as an
                             ' integer.
-                            xComboBox.Offset = CInt(HMTLib.HMTUtility.strHexToDec((tXMLNode.ChildNodes.Item(1).InnerText)))
+                            xComboBox.Offset = CInt(HMTLib.HMTUtility.strHexToDec(tXMLNode.ChildNodes.Item(1).InnerText))
                             xComboBox.Name = tXMLNode.ChildNodes.Item(2).InnerText.Replace(" ", "")
                             AddHandler xComboBox.SelectedIndexChanged, AddressOf UpdateReflexiveBlock
 
@@ -232,7 +232,7 @@ Partial Public Class XMLGUI2
             strPath = strPath & "/" & xNode.Name
         Next
 
-        Return (strPath)
+        Return strPath
     End Function
 End Class
 
