@@ -141,8 +141,7 @@ Partial Public Class XMLGUI2
                                         If strStructNodeName = tStructNode.ChildNodes.Item(0).InnerText & "_struct" Then boolFound = True
                                     Next
                                     If Not boolFound Then
-                                        Dim GroupBox As New System.Windows.Forms.GroupBox
-                                        GroupBox = ProcessStruct(tStructNode, tStructNode.ChildNodes.Item(0).InnerXml)
+                                        Dim GroupBox As System.Windows.Forms.GroupBox = ProcessStruct(tStructNode, tStructNode.ChildNodes.Item(0).InnerXml)
                                         GroupBox.Location = New System.Drawing.Point(X, NameOffset)
                                         nGroup.Controls.Add(GroupBox)
                                         NameOffset += GroupBox.Height
